@@ -111,7 +111,7 @@ Public Module SerialPortReader
                     Dim pnpDeviceId = GetDeviceInstanceIdString(deviceInfoSet, devInfoData)
                     Dim comNumber As Integer
                     ' Parsing starts at the fourth character, so "COM7" gives 7.
-                    If Integer.TryParse(portName.AsSpan(3), comNumber) Then
+                    If Integer.TryParse(portName.Substring(3), comNumber) Then
                         portMap(comNumber) = New SerialPortInfo() With {
                 .PortName = portName.ToUpperInvariant(),
                 .DisplayName = displayName,
