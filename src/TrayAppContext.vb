@@ -15,10 +15,7 @@ Public Class TrayAppContext
     Private _settingsForm As SettingsForm
 
     Public Sub New()
-        AddHandler _trayMenu.Opening, Sub(s, e)
-                                          BuildMenu()
-                                          e.Cancel = False
-                                      End Sub
+        AddHandler _trayMenu.Opening, Sub(s, e) BuildMenu()
         BuildMenu()
         _trayIcon.Visible = True
     End Sub
