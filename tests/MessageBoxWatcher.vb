@@ -11,11 +11,11 @@ Friend NotInheritable Class MessageBoxWatcher
     Public ReadOnly Shown As New List(Of String)
     Private ReadOnly _timer As New Timer() With {.Interval = 20}
 
-    Public Sub New(Optional answer As DialogResult = DialogResult.OK)
+    Public Sub New()
         AddHandler _timer.Tick, Sub()
                                     For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.DialogResult = DialogResult.None).ToList()
                                         Shown.Add(box.Text & ": " & CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                                        box.DialogResult = answer
+                                        box.DialogResult = DialogResult.OK
                                     Next
                                 End Sub
         _timer.Start()
