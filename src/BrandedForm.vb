@@ -29,7 +29,9 @@ Public Class BrandedForm
         AddHandler footerPanel.Paint, Sub(s, e)
                                           ' Draws a one-pixel separator across the panel's
                                           ' full current width each time the panel paints.
-                                          e.Graphics.DrawLine(New Pen(Color.FromArgb(215, 215, 215)), 0, 0, footerPanel.Width, 0)
+                                          Using separatorPen As New Pen(Color.FromArgb(215, 215, 215))
+                                              e.Graphics.DrawLine(separatorPen, 0, 0, footerPanel.Width, 0)
+                                          End Using
                                       End Sub
 
         ' Create the clickable LinkLabel
