@@ -58,24 +58,12 @@ static Device *device_of(DeviceSet *set, SP_DEVINFO_DATA *data) {
     return &set->devices[data->DevInst];
 }
 
-/* Writes text as UTF-16 with its terminator into a buffer of capacity code units, and returns the
- * units it needs; nothing is written when they do not fit. */
+/* Writes ASCII text as UTF-16 with its terminator into a buffer of capacity code units, and returns
+ * the units it needs; nothing is written when they do not fit. */
 static uint32_t to_utf16(const char *text, uint16_t *buffer, uint32_t capacity) {
-    uint32_t needed = 0;
-    for (const unsigned char *s = (const unsigned char *)text;; ) {
-        uint32_t c = *s++;
-        if (c >= 0xF0) { c = (c & 0x07) << 18 | (s[0] & 0x3F) << 12 | (s[1] & 0x3F) << 6 | (s[2] & 0x3F); s += 3; }
-        else if (c >= 0xE0) { c = (c & 0x0F) << 12 | (s[0] & 0x3F) << 6 | (s[1] & 0x3F); s += 2; }
-        else if (c >= 0xC0) { c = (c & 0x1F) << 6 | (s[0] & 0x3F); s += 1; }
-        if (c >= 0x10000) {
-            if (needed + 2 <= capacity) { buffer[needed] = 0xD800 | (c - 0x10000) >> 10; buffer[needed + 1] = 0xDC00 | (c & 0x3FF); }
-            needed += 2;
-        } else {
-            if (needed < capacity) buffer[needed] = (uint16_t)c;
-            needed += 1;
-        }
-        if (!c) return needed;
-    }
+    uint32_t needed = strlen(text) + 1;
+    for (uint32_t i = 0; needed <= capacity && i < needed; i++) buffer[i] = (unsigned char)text[i];
+    return needed;
 }
 
 /* Compares a UTF-16 string with an ASCII one. */
