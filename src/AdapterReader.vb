@@ -19,8 +19,7 @@ Public Module AdapterReader
             If NetInterface.NetworkInterfaceType = NetworkInterfaceType.Tunnel Then Continue For
             If NetInterface.OperationalStatus <> OperationalStatus.Up Then Continue For
 
-            Dim IpInfo As NetworkAdapterInfo = GetCurrentAdapterSettings(NetInterface.Name)
-            AllAdapters.Add(IpInfo)
+            AllAdapters.Add(GetCurrentAdapterSettings(NetInterface.Name))
         Next
 
         Return AllAdapters
@@ -53,9 +52,8 @@ Public Module AdapterReader
             End If
         Next
 
-        Dim Gateways As GatewayIPAddressInformationCollection = ipProperties.GatewayAddresses
         ' IPv6 gateways are skipped, and when there is no IPv4 gateway, Gateway stays unset.
-        Dim Gateway As GatewayIPAddressInformation = Gateways.FirstOrDefault(Function(g) g.Address.AddressFamily = AddressFamily.InterNetwork)
+        Dim Gateway As GatewayIPAddressInformation = ipProperties.GatewayAddresses.FirstOrDefault(Function(g) g.Address.AddressFamily = AddressFamily.InterNetwork)
         If Gateway IsNot Nothing Then
             ReturnInfo.Gateway = Gateway.Address.ToString()
         End If
